@@ -1,5 +1,3 @@
-using MetricConverter;
-
 namespace MetricFunctions
 {
     /// <summary>
@@ -14,7 +12,7 @@ namespace MetricFunctions
         public static double AddTemp(double x, double y, bool convert)
         {
             if (convert)
-                return MetricConverter.MetricConverter.FahrenheitToCentigrade(x + y);
+                return MetricConverter.FahrenheitToCentigrade(x + y).Value;
             else
                 return x + y;
         }
@@ -26,7 +24,7 @@ namespace MetricFunctions
         public static double SubtractTemp(double x, double y, bool convert)
         {
             if (convert)
-                return MetricConverter.MetricConverter.FahrenheitToCentigrade(x - y);
+                return MetricConverter.FahrenheitToCentigrade(x - y).Value;
             else
                 return x - y;
         }       

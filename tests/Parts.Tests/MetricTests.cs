@@ -34,3 +34,15 @@ public class MetricTests
         Assert.Equal((68.0, 20.0), (f.Value, c.Value));
     }
 }
+
+public class TempFunctionsTests
+{
+    [Fact]
+    public void AddAndSubtractConvertOnlyWhenAsked()
+    {
+        Assert.Equal(100, TempFunctions.AddTemp(200, 12, true));
+        Assert.Equal(212, TempFunctions.AddTemp(200, 12, false));
+        Assert.Equal(100, TempFunctions.SubtractTemp(250, 38, true));
+        Assert.Equal(212, TempFunctions.SubtractTemp(250, 38, false));
+    }
+}
