@@ -27,9 +27,10 @@ Namespace SqlServer
           Return
         End If
         Dim dml = Regex.Match(statement, "^\s*(delete|update)\s+(?:from\s+)?(\w+).*?(\swhere\s.*)?$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Dim trigger = triggers.FirstOrDefault(Function(m) dml.Success AndAlso
-          m.GetCustomAttribute(Of SqlTriggerAttribute)().Target.Equals(dml.Groups(2).Value, StringComparison.OrdinalIgnoreCase) AndAlso
-          m.GetCustomAttribute(Of SqlTriggerAttribute)().Event.Contains(dml.Groups(1).Value, StringComparison.OrdinalIgnoreCase))
+        Dim trigger = (From m In triggers Let attribute = m.GetCustomAttribute(Of SqlTriggerAttribute)()
+                       Where dml.Success AndAlso attribute.Target.Equals(dml.Groups(2).Value, StringComparison.OrdinalIgnoreCase) AndAlso
+                         attribute.Event.Contains(dml.Groups(1).Value, StringComparison.OrdinalIgnoreCase)
+                       Select m).FirstOrDefault()
         If trigger Is Nothing Then
           SqlContext.Pipe.ExecuteAndSend(New SqlCommand With {.CommandText = statement})
         Else
