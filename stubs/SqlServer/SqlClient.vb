@@ -38,6 +38,11 @@ Namespace System.Data.SqlClient
     Public ReadOnly Property Parameters As New SqlParameterCollection
 
     Friend Function ToSqlite() As SqliteCommand
+      ' Inside a trigger the statement's transaction was not started at this level: a rollback
+      ' statement is refused, and only Transaction.Current.Rollback() ends it.
+      If Transaction.Current IsNot Nothing AndAlso Regex.IsMatch(CommandText, "^\s*rollback\b", RegexOptions.IgnoreCase) Then
+        Throw New InvalidOperationException("Transaction is not allowed to roll back inside a trigger.")
+      End If
       Dim command = SqlContext.Connection.CreateCommand()
       command.CommandText = CommandText
       For Each parameter In Parameters

@@ -47,6 +47,9 @@ Namespace Provider
             command.ExecuteNonQuery()
           End If
         Catch e As Exception
+          ' The rollback statement is refused inside a trigger, and a failed check must not let
+          ' the update stand: the transaction itself is rolled back.
+          System.Transactions.Transaction.Current.Rollback()
         End Try
       End If
     End Sub
