@@ -41,11 +41,14 @@ Public Class ProviderTests
     Dim info As SqlString
     PubsProcs.getAuthorInfo("172-32-1176", info)
     Assert.Equal("10 Elm St Oakland CA 94609", info.Value)
+    PubsProcs.getAuthorInfo("999-99-9999", info)
+    Assert.True(info.IsNull)
   End Sub
 
   <Fact>
   Public Sub AuthorMessageSendsTheAddress()
     PubsProcs.getAuthorMessage("172-32-1176")
+    PubsProcs.getAuthorMessage("999-99-9999")
     Assert.Equal({"10 Elm St Oakland CA 94609"}, Lines())
   End Sub
 

@@ -62,14 +62,15 @@ Namespace Provider
       '结果集只有一行，使用SqlDataReader的Item()方法取得各列的值
       '赋值给输出参数，将一行中的多列，合并为一个输出参数
       reader = command.ExecuteReader()
-      reader.Read()
       au_info = Nothing
-      ' Columns are joined with single spaces, e.g. "10 Elm St Oakland CA 94609".
-      au_info = String.Format("{0} {1} {2} {3}", _
-                              reader.Item("address"), _
-                              reader.Item("city"), _
-                              reader.Item("state"), _
-                              reader.Item("zip"))
+      If reader.Read() Then
+        ' Columns are joined with single spaces, e.g. "10 Elm St Oakland CA 94609".
+        au_info = String.Format("{0} {1} {2} {3}", _
+                                reader.Item("address"), _
+                                reader.Item("city"), _
+                                reader.Item("state"), _
+                                reader.Item("zip"))
+      End If
     End Sub
 
     <SqlProcedure()> _
@@ -98,16 +99,17 @@ Namespace Provider
       '结果集只有一行，使用SqlDataReader的Item()方法取得各列的值
       '发送消息时，将一行中的多列，合并为一条消息返回
       reader = command.ExecuteReader()
-      reader.Read()
       pipe = SqlContext.Pipe
-      ' Send returns the text as an informational message rather than a result set or output
-      ' value.
-      pipe.Send( _
-        String.Format("{0} {1} {2} {3}", _
-        reader.Item("address"), _
-        reader.Item("city"), _
-        reader.Item("state"), _
-        reader.Item("zip")))
+      If reader.Read() Then
+        ' Send returns the text as an informational message rather than a result set or output
+        ' value.
+        pipe.Send( _
+          String.Format("{0} {1} {2} {3}", _
+          reader.Item("address"), _
+          reader.Item("city"), _
+          reader.Item("state"), _
+          reader.Item("zip")))
+      End If
     End Sub
 
     <SqlProcedure()> _
