@@ -18,9 +18,8 @@ namespace MetricFunctions
         [Microsoft.SqlServer.Server.SqlFunction(DataAccess = DataAccessKind.None, IsDeterministic = true, IsPrecise = true)]
         public static SqlDouble FahrenheitToCentigrade(SqlDouble v)
         {
-            // A null input yields 0, not null, unlike the other conversions, which pass null
-            // through.
-            if (v.IsNull) return 0;
+            // A null input yields null, as the other conversions pass null through.
+            if (v.IsNull) return SqlDouble.Null;
             return (v - 32) / 9 * 5;
         }
 
