@@ -18,13 +18,13 @@ namespace MetricFunctions
         }
 
         /// <summary>
-        /// Subtracts before converting, so the Celsius result reflects the Fahrenheit difference x
-        /// minus y.
+        /// Converts each reading before subtracting, so with convert set the result is the
+        /// difference x minus y in Celsius degrees, with no 32 degree offset.
         /// </summary>
         public static double SubtractTemp(double x, double y, bool convert)
         {
             if (convert)
-                return MetricConverter.FahrenheitToCentigrade(x - y).Value;
+                return MetricConverter.FahrenheitToCentigrade(x).Value - MetricConverter.FahrenheitToCentigrade(y).Value;
             else
                 return x - y;
         }       

@@ -9,7 +9,7 @@ public class MetricTests
     {
         Assert.Equal(100, MetricConverter.FahrenheitToCentigrade(212).Value);
         Assert.Equal(100m, MetricConverter.FahrenheitToCentigradeDec(212).Value);
-        Assert.Equal(0, MetricConverter.FahrenheitToCentigrade(SqlDouble.Null).Value);
+        Assert.True(MetricConverter.FahrenheitToCentigrade(SqlDouble.Null).IsNull);
         Assert.Equal(212, MetricConverter.CentigradeToFahrenheit(100).Value);
     }
 
@@ -42,7 +42,7 @@ public class TempFunctionsTests
     {
         Assert.Equal(100, TempFunctions.AddTemp(200, 12, true));
         Assert.Equal(212, TempFunctions.AddTemp(200, 12, false));
-        Assert.Equal(100, TempFunctions.SubtractTemp(250, 38, true));
+        Assert.Equal(0, TempFunctions.SubtractTemp(50, 50, true));
         Assert.Equal(212, TempFunctions.SubtractTemp(250, 38, false));
     }
 }
