@@ -39,9 +39,9 @@ Namespace Provider
         command.CommandText = "select count(i.contract) from inserted i join " & "deleted d on i.au_id = d.au_id  " & "join titleauthor ta on i.au_id = ta.au_id  " & "where i.contract = 0 and d.contract = 1  " & "and ta.royaltyper > 30 "
         Try
           connection.Open()
-          Dim intObsoleteJobs As Integer = CInt(command.ExecuteScalar())
+          Dim intViolations As Integer = CInt(command.ExecuteScalar())
 
-          If intObsoleteJobs > 0 Then
+          If intViolations > 0 Then
             ' Rolling back undoes the triggering update.
             command.CommandText = "rollback transaction"
             command.ExecuteNonQuery()
